@@ -17,7 +17,8 @@ Module SoftwareService
         ' Each line: flex;modelNumber;carrierName;latest firmware;release notes URL.
         Dim devices As New Dictionary(Of String, String())
         For Each line In File.ReadAllLines(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "devices.txt"))
-            If line <> "" AndAlso Not line.StartsWith("#") Then devices(line.Split(";"c)(0)) = line.Split(";"c)
+            Dim fields = line.Split(";"c)
+            If line <> "" AndAlso Not line.StartsWith("#") Then devices(fields(0)) = fields
         Next
         Dim listener As New HttpListener()
         listener.Prefixes.Add("http://127.0.0.1:" & port & "/")
