@@ -149,8 +149,14 @@ Module Module1
                 Try
                     upperBound = UBound(RecvData)
 
-                    ' This is a single Receive call, which may return fewer bytes than requested.
-                    RecvDataLen = tempConnectionSocket.Receive(RecvData, upperBound + 1, SocketFlags.None)
+                    ' One Receive call may return only part of the request, so it is called until the
+                    ' announced length has arrived or the client closes.
+                    RecvDataLen = 0
+                    Do
+                        Dim receivedCount As Integer = tempConnectionSocket.Receive(RecvData, RecvDataLen, upperBound + 1 - RecvDataLen, SocketFlags.None)
+                        If receivedCount = 0 Then Exit Do
+                        RecvDataLen = RecvDataLen + receivedCount
+                    Loop Until RecvDataLen > upperBound
                     WriteLog("third RecvDataLen:" & RecvDataLen)
                     If RecvDataLen = 0 Then
                         WriteLog("Recv data length is 0")
@@ -193,26 +199,29 @@ Module Module1
                 End If
                 Dim LocalMachineRegistryKey As RegistryKey = Registry.LocalMachine
                 Dim SWRegistrySubKey As RegistryKey
-                ' The key is opened under HKEY_LOCAL_MACHINE with write access requested, even
-                ' though it is only read.
-                SWRegistrySubKey = LocalMachineRegistryKey.OpenSubKey(pszkeyName, True)
+                ' The key is opened under HKEY_LOCAL_MACHINE read-only, because it is only read.
+                SWRegistrySubKey = LocalMachineRegistryKey.OpenSubKey(pszkeyName, False)
                 ' On these early returns no reply is sent, so the client gets no answer.
                 If SWRegistrySubKey Is Nothing Then
                     WriteLog("Error:Can not find the registry key ")
+                    tempConnectionSocket.Close()
                     Return
                 Else
                     If SWRegistrySubKey.GetValue("WebserviceURL") Is Nothing Then
                         WriteLog("Error:can not find the registry string WebserviceURL in the registry")
+                        tempConnectionSocket.Close()
                         Return
                     Else
                         WebserviceURL = SWRegistrySubKey.GetValue("WebserviceURL")
                         If WebserviceURL = "" Then
                             WriteLog("Error: webservice URL is Null")
+                            tempConnectionSocket.Close()
                             Return
                         End If
                         WriteLog("webservice URL:" + WebserviceURL)
                     End If
                 End If
+                SWRegistrySubKey.Close()
                 LocalMachineRegistryKey.Close()
 
                 '
@@ -354,7 +363,7 @@ Module Module1
         ' A call without an exception can still return no output object. That case is reported as
         ' no response, not as a service error.
         If ServiceCallError Is Nothing Then
-            If WebServiceGetSoftwareOutput Is Nothing Then
+            If (ServerType = "PROD" And WebServiceGetSoftwareOutput Is Nothing) Or (ServerType = "TEST" And WebServiceGetSoftwareOutputProd Is Nothing) Then
 
                 WriteLog("Error:Return an null WebOuput object.WebOutput object reference is not set to an instance of an object.")
                 strErrMsg = "sever no response"
@@ -381,11 +390,12 @@ Module Module1
                         WriteLog("softwareComponentsField=" & softwareComponentsField)
                         WriteLog("softwarePhoneMatrixField=" & softwarePhoneMatrixField)
                     Case "TEST"
-                        carrierNameField = WebServiceGetSoftwareOutput.carrierName
-                        modelNumberField = WebServiceGetSoftwareOutput.modelNumber
-                        newSoftwareAvailableField = WebServiceGetSoftwareOutput.newSoftwareAvailable
-                        releaseNotesURLField = WebServiceGetSoftwareOutput.releaseNotesURL
-                        softwareComponentsField = WebServiceGetSoftwareOutput.softwareComponents
+                        carrierNameField = WebServiceGetSoftwareOutputProd.carrierName
+                        modelNumberField = WebServiceGetSoftwareOutputProd.modelNumber
+                        ' The Boolean reads as "True" or "False", and encry_rsp compares with "true".
+                        newSoftwareAvailableField = LCase(WebServiceGetSoftwareOutputProd.newSoftwareAvailable)
+                        releaseNotesURLField = WebServiceGetSoftwareOutputProd.releaseNotesURL
+                        softwareComponentsField = WebServiceGetSoftwareOutputProd.softwareComponents
 
                         softwarePhoneMatrixField = WebServiceGetSoftwareOutputProd.softwarePhoneMatrix
 
@@ -421,7 +431,8 @@ Module Module1
             StartTime = Timer
             Do
                 System.Windows.Forms.Application.DoEvents()
-            Loop Until Timer - StartTime >= Seconds
+            ' Timer starts again from 0 at midnight, so the difference is taken modulo a day.
+            Loop Until (Timer - StartTime + 86400) Mod 86400 >= Seconds
         Catch self_defined_err As Exception
             Console.WriteLine("Wait_Monitor exception, description:" & self_defined_err.ToString)
             Exit Sub
@@ -496,11 +507,11 @@ Module Module1
                     WebServiceGetSoftwareInputProd = New WebReferenceGetSoftwareProd.WebInput
                     WebServiceGetSoftwareOutputProd = New WebReferenceGetSoftwareProd.WebOutput
                     LocalCredentialCache = New CredentialCache
-                    LocalCredentialCache.Add(New Uri(WebServiceGetSoftware.Url), "Basic", New NetworkCredential(LDAPUserLogin, LDAPUserPassword))
+                    LocalCredentialCache.Add(New Uri(WebServiceGetSoftwareProd.Url), "Basic", New NetworkCredential(LDAPUserLogin, LDAPUserPassword))
                     System.Net.ServicePointManager.Expect100Continue = False
-                    WebServiceGetSoftware.Credentials = LocalCredentialCache
-                    WebServiceGetSoftware.Timeout = 300000
-                    WebServiceGetSoftware.Proxy = GetLocalProxy()
+                    WebServiceGetSoftwareProd.Credentials = LocalCredentialCache
+                    WebServiceGetSoftwareProd.Timeout = 300000
+                    WebServiceGetSoftwareProd.Proxy = GetLocalProxy()
 
                     WebServiceGetSoftwareInputProd.apflex = apflexField
                     WebServiceGetSoftwareInputProd.aplogo = aplogoField

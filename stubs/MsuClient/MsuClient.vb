@@ -1,5 +1,6 @@
 ' Stand-in for the MSU desktop program, the one client of Getsoftware on 127.0.0.1:12709.
-' Usage: MsuClient "<request: 15 fields separated by ;>" [opcode] (default NewSoftwareCheck).
+' Usage: MsuClient "<request: 15 fields separated by ;>" [opcode] (default NewSoftwareCheck) [split].
+' With split, the second half of the request goes 0.5 s after the first, in a TCP segment of its own.
 ' It prints "ok" or "no ok", then "reply: <reply>" or "no reply".
 Imports System.Net.Sockets
 Imports System.Text
@@ -17,7 +18,12 @@ Module MsuClient
             message(0) = CByte(request.Length And 255)
             message(1) = CByte(request.Length >> 8)
             request.CopyTo(message, 2)
-            socket.Send(message)
+            Dim firstPart = If(args.Length > 2 AndAlso args(2) = "split", 2 + request.Length \ 2, message.Length)
+            socket.Send(message, firstPart, SocketFlags.None)
+            If firstPart < message.Length Then
+                Threading.Thread.Sleep(500)
+                socket.Send(message, firstPart, message.Length - firstPart, SocketFlags.None)
+            End If
             Dim reply = ReceiveText(socket, 120)
             Console.WriteLine(If(reply = "", "no reply", "reply: " & reply))
             Try

@@ -64,7 +64,7 @@ Public Class JobTests
     End Function
 
     ' Starts the program, waits until it listens, sends the request and returns what the client printed.
-    Function Check(message As String, Optional opcode As String = "NewSoftwareCheck") As String
+    Function Check(message As String, Optional opcode As String = "NewSoftwareCheck", Optional split As Boolean = False) As String
         File.Delete(Path.Combine(workDir, "MWS.txt"))
         Dim program = Start("xvfb-run", "-a mono """ & Path.Combine(Bin, "Getsoftware.exe") & """")
         Dim waited = Stopwatch.StartNew()
@@ -72,7 +72,7 @@ Public Class JobTests
             Assert.True(waited.Elapsed.TotalSeconds < 60, "the program did not start listening")
             Threading.Thread.Sleep(100)
         Loop
-        Dim client = Start("mono", """" & Path.Combine(Bin, "MsuClient.exe") & """ """ & message & """ " & opcode)
+        Dim client = Start("mono", """" & Path.Combine(Bin, "MsuClient.exe") & """ """ & message & """ " & opcode & If(split, " split", ""))
         Dim output = client.StandardOutput.ReadToEnd()
         client.WaitForExit()
         Assert.True(program.WaitForExit(60000), "the program did not exit")
@@ -85,6 +85,8 @@ Public Class JobTests
         StartService()
         Assert.Contains("reply: A100;true;;true;0", Check(String.Format(Request, "1.0.0", "FLEX-A100", "MSU")))
         Assert.Contains("reply: A100;false;;true;0", Check(String.Format(Request, "2.0.1", "FLEX-A100", "MSU")))
+        ' A request that arrives in two TCP segments is read whole.
+        Assert.Contains("reply: B200;true;;true;0", Check(String.Format(Request, "1.0.0", "FLEX-B200", "MSU"), split:=True))
         Assert.Contains("webservice URL:" & serviceUrl, Log())
         Assert.Contains("MWS Exit", Log())
     End Sub
