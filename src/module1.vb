@@ -18,40 +18,40 @@ Module Module1
             WriteLog("======================New log started for MWS===================")
             ' The listener binds only to loopback, so only processes on this machine can connect.
             Dim localEndpoint As IPEndPoint = New IPEndPoint(IPAddress.Loopback, 12709)
-            Dim tempConnectionSocket As Socket
-            Dim connectionSocket As Socket
+            Dim clientSocket As Socket
+            Dim listenerSocket As Socket
             Dim upperBound As Integer
             Try
-                connectionSocket = New System.Net.Sockets.Socket(System.Net.Sockets.AddressFamily.InterNetwork, System.Net.Sockets.SocketType.Stream, System.Net.Sockets.ProtocolType.Tcp)
-            Catch error1 As Exception
-                WriteLog("create socket exception, description: " & error1.ToString)
+                listenerSocket = New System.Net.Sockets.Socket(System.Net.Sockets.AddressFamily.InterNetwork, System.Net.Sockets.SocketType.Stream, System.Net.Sockets.ProtocolType.Tcp)
+            Catch createError As Exception
+                WriteLog("create socket exception, description: " & createError.ToString)
                 Return
             End Try
 
             Try
-                connectionSocket.Bind(localEndpoint)
+                listenerSocket.Bind(localEndpoint)
             Catch bindError As Exception
                 WriteLog("Socket bind exception, description: " & bindError.ToString)
-                connectionSocket.Close()
+                listenerSocket.Close()
                 Return
             End Try
             WriteLog("Succssfully bind")
             Try
                 ' The backlog is one, because only a single client connection is ever accepted.
-                connectionSocket.Listen(1)
+                listenerSocket.Listen(1)
             Catch listenError As Exception
                 WriteLog("Socket listen exception, description: " & listenError.ToString)
-                connectionSocket.Close()
+                listenerSocket.Close()
                 Return
             End Try
             WriteLog("Successfully listen")
 
             WriteLog("waiting for connecting")
             Try
-                tempConnectionSocket = connectionSocket.Accept
+                clientSocket = listenerSocket.Accept
             Catch acceptError As Exception
                 WriteLog("Socket accept exception, description: " & acceptError.ToString)
-                connectionSocket.Close()
+                listenerSocket.Close()
                 Return
             End Try
             Try
@@ -59,10 +59,10 @@ Module Module1
                 Try
                     ' The listener is closed right after the first accept. The process serves this
                     ' one client and then exits, and later connection attempts are refused.
-                    connectionSocket.Close()
+                    listenerSocket.Close()
                 Catch closeError As Exception
                     WriteLog("original sock close exception, description: " & closeError.ToString)
-                    tempConnectionSocket.Close()
+                    clientSocket.Close()
                     Return
                 End Try
 
@@ -73,18 +73,18 @@ Module Module1
 
                     ' This single receive reads at most UBound(RecvData) bytes, one less than the
                     ' buffer length. An opcode split across packets is not joined.
-                    RecvDataLen = tempConnectionSocket.Receive(RecvData, upperBound, SocketFlags.None)
+                    RecvDataLen = clientSocket.Receive(RecvData, upperBound, SocketFlags.None)
                     If RecvDataLen = 0 Then
                         WriteLog("Recv data length is 0")
-                        tempConnectionSocket.Close()
+                        clientSocket.Close()
                         Return
                     End If
 
                     array_to_array(RecvDataLen - 1)
 
-                Catch fakeErr As Exception
-                    WriteLog("first recv opcode error:" + fakeErr.ToString)
-                    tempConnectionSocket.Close()
+                Catch opcodeError As Exception
+                    WriteLog("first recv opcode error:" + opcodeError.ToString)
+                    clientSocket.Close()
                     Return
                 End Try
 
@@ -97,7 +97,7 @@ Module Module1
                         outputs = "ok"
                         SendData = Encoding.ASCII.GetBytes(outputs)
                         SendDataLen = UBound(SendData) + 1
-                        Dim sendcount As Integer = tempConnectionSocket.Send(SendData, SendDataLen, SocketFlags.None)
+                        Dim sendcount As Integer = clientSocket.Send(SendData, SendDataLen, SocketFlags.None)
                         WriteLog("first send data len:" & sendcount)
 
                     Else
@@ -105,7 +105,7 @@ Module Module1
                     End If
                 Catch senderr As Exception
                     WriteLog("first send ok error: " + senderr.ToString)
-                    tempConnectionSocket.Close()
+                    clientSocket.Close()
                     Return
                 End Try
 
@@ -119,11 +119,11 @@ Module Module1
 
                     ' Only the first two bytes are requested, so the request body is left in the
                     ' socket for the third receive.
-                    RecvDataLen = tempConnectionSocket.Receive(RecvData, 2, SocketFlags.None)
+                    RecvDataLen = clientSocket.Receive(RecvData, 2, SocketFlags.None)
                     WriteLog("second RecvDataLen;" & RecvDataLen)
                     If RecvDataLen = 0 Then
                         WriteLog("Recv data length is 0")
-                        tempConnectionSocket.Close()
+                        clientSocket.Close()
                         Return
                     End If
 
@@ -140,7 +140,7 @@ Module Module1
                     ReDim RecvData(RecvDataLen - 1)
                 Catch arrError As Exception
                     WriteLog("second recv length error:" + arrError.ToString())
-                    tempConnectionSocket.Close()
+                    clientSocket.Close()
                     Return
                 End Try
 
@@ -153,14 +153,14 @@ Module Module1
                     ' announced length has arrived or the client closes.
                     RecvDataLen = 0
                     Do
-                        Dim receivedCount As Integer = tempConnectionSocket.Receive(RecvData, RecvDataLen, upperBound + 1 - RecvDataLen, SocketFlags.None)
+                        Dim receivedCount As Integer = clientSocket.Receive(RecvData, RecvDataLen, upperBound + 1 - RecvDataLen, SocketFlags.None)
                         If receivedCount = 0 Then Exit Do
                         RecvDataLen = RecvDataLen + receivedCount
                     Loop Until RecvDataLen > upperBound
                     WriteLog("third RecvDataLen:" & RecvDataLen)
                     If RecvDataLen = 0 Then
                         WriteLog("Recv data length is 0")
-                        tempConnectionSocket.Close()
+                        clientSocket.Close()
                         Return
                     End If
 
@@ -170,9 +170,9 @@ Module Module1
 
                     WriteLog("thrird recv data:" + recvString)
 
-                Catch funcerror As Exception
-                    WriteLog("Socket third recv exception, description: " & funcerror.ToString)
-                    tempConnectionSocket.Close()
+                Catch requestError As Exception
+                    WriteLog("Socket third recv exception, description: " & requestError.ToString)
+                    clientSocket.Close()
                     Return
                 End Try
                 WriteLog("Socket recv successfully")
@@ -185,9 +185,9 @@ Module Module1
                     ' The fields split here feed both the registry choice and the web service
                     ' input.
                     Splitstr_to_array()
-                Catch sploerror As Exception
-                    WriteLog("split exception, description: " & sploerror.ToString)
-                    tempConnectionSocket.Close()
+                Catch splitError As Exception
+                    WriteLog("split exception, description: " & splitError.ToString)
+                    clientSocket.Close()
                     Return
                 End Try
                 WriteLog("-----------------------------------log for softwarecheck------------------------")
@@ -204,18 +204,18 @@ Module Module1
                 ' On these early returns no reply is sent, so the client gets no answer.
                 If SWRegistrySubKey Is Nothing Then
                     WriteLog("Error:Can not find the registry key ")
-                    tempConnectionSocket.Close()
+                    clientSocket.Close()
                     Return
                 Else
                     If SWRegistrySubKey.GetValue("WebserviceURL") Is Nothing Then
                         WriteLog("Error:can not find the registry string WebserviceURL in the registry")
-                        tempConnectionSocket.Close()
+                        clientSocket.Close()
                         Return
                     Else
                         WebserviceURL = SWRegistrySubKey.GetValue("WebserviceURL")
                         If WebserviceURL = "" Then
                             WriteLog("Error: webservice URL is Null")
-                            tempConnectionSocket.Close()
+                            clientSocket.Close()
                             Return
                         End If
                         WriteLog("webservice URL:" + WebserviceURL)
@@ -235,19 +235,19 @@ Module Module1
                             DoSoftwareCheck()
                         Case Else
                             WriteLog("Unsupported Opcode.")
-                            tempConnectionSocket.Close()
+                            clientSocket.Close()
                             Return
                     End Select
                 Catch svrErr As Exception
                     WriteLog("softwarecheck exception, description: " & svrErr.ToString)
-                    tempConnectionSocket.Close()
+                    clientSocket.Close()
                     Return
                 End Try
 
                 WriteLog("--------------log for third send data-------------------------------------")
                 Try
 
-                    Dim sendcount As Integer = tempConnectionSocket.Send(SendData, SendDataLen, SocketFlags.None)
+                    Dim sendcount As Integer = clientSocket.Send(SendData, SendDataLen, SocketFlags.None)
 
                     ' A short send is only logged, and the session continues to the final receive.
                     If sendcount <> SendDataLen Then
@@ -257,7 +257,7 @@ Module Module1
                     End If
                 Catch sendErr As Exception
                     WriteLog("Socket third  send exception, description: " & sendErr.ToString)
-                    tempConnectionSocket.Close()
+                    clientSocket.Close()
                     Return
                 End Try
                 WriteLog("send data successful")
@@ -267,22 +267,22 @@ Module Module1
                 ReDim RecvData(3)
                 ' The closing message is exactly four bytes. "Exit" is only logged, and both
                 ' branches close the socket.
-                RecvDataLen = tempConnectionSocket.Receive(RecvData, 4, SocketFlags.None)
+                RecvDataLen = clientSocket.Receive(RecvData, 4, SocketFlags.None)
                 recvString = Encoding.ASCII.GetString(RecvData)
                 WriteLog("last recv data:" + recvString)
 
                 If recvString = "Exit" Then
-                    tempConnectionSocket.Close()
+                    clientSocket.Close()
                     WriteLog("MWS Exit")
                     Return
                 Else
-                    tempConnectionSocket.Close()
+                    clientSocket.Close()
                     Return
                 End If
 
             Catch handleError As Exception
                 WriteLog("Error, description: " & handleError.ToString)
-                tempConnectionSocket.Close()
+                clientSocket.Close()
                 Return
             End Try
         Catch topError As Exception
@@ -433,8 +433,8 @@ Module Module1
                 System.Windows.Forms.Application.DoEvents()
             ' Timer starts again from 0 at midnight, so the difference is taken modulo a day.
             Loop Until (Timer - StartTime + 86400) Mod 86400 >= Seconds
-        Catch self_defined_err As Exception
-            Console.WriteLine("Wait_Monitor exception, description:" & self_defined_err.ToString)
+        Catch waitError As Exception
+            Console.WriteLine("Wait_Monitor exception, description:" & waitError.ToString)
             Exit Sub
         End Try
     End Sub
@@ -545,13 +545,13 @@ Module Module1
     Public Function GetLocalProxy() As WebProxy
 
         Try
-            Dim localproxy1 As New WebProxy()
+            Dim localProxy As New WebProxy()
             ' GetDefaultProxy returns the system proxy settings. Default credentials are attached
             ' so an authenticating proxy accepts the current Windows user.
-            localproxy1 = WebProxy.GetDefaultProxy()
-            localproxy1.Credentials = CredentialCache.DefaultCredentials
+            localProxy = WebProxy.GetDefaultProxy()
+            localProxy.Credentials = CredentialCache.DefaultCredentials
 
-            GetLocalProxy = localproxy1
+            GetLocalProxy = localProxy
         Catch proxyErr As Exception
             WriteLog("GetLocalProxy exception, description: " & proxyErr.ToString)
         End Try
@@ -562,24 +562,24 @@ Module Module1
     End Function
 
     Public Sub WriteLog(ByVal input As String)
-        Dim aString As String
+        Dim timeStamp As String
         Dim Bytes() As Byte
         ' The log file is opened, appended and closed on every call, and it is created if missing.
         ' Any I/O error propagates to the caller.
         Dim writeFile As New FileStream(LogFileName, FileMode.Append)
         ' ASCII encoding turns non-ASCII characters into '?' in the log.
-        Dim aSciiEncoding As New ASCIIEncoding
-        aString = DateString & " " & TimeString & " "
-        ReDim Bytes(aString.Length() - 1)
-        aSciiEncoding.GetBytes(aString, 0, aString.Length, Bytes, 0)
+        Dim logEncoding As New ASCIIEncoding
+        timeStamp = DateString & " " & TimeString & " "
+        ReDim Bytes(timeStamp.Length() - 1)
+        logEncoding.GetBytes(timeStamp, 0, timeStamp.Length, Bytes, 0)
         writeFile.Write(Bytes, 0, Bytes.Length)
 
         ReDim Bytes(input.Length() - 1)
-        aSciiEncoding.GetBytes(input, 0, input.Length, Bytes, 0)
+        logEncoding.GetBytes(input, 0, input.Length, Bytes, 0)
         writeFile.Write(Bytes, 0, Bytes.Length)
 
         ReDim Bytes(vbCrLf.Length() - 1)
-        aSciiEncoding.GetBytes(vbCrLf, 0, vbCrLf.Length, Bytes, 0)
+        logEncoding.GetBytes(vbCrLf, 0, vbCrLf.Length, Bytes, 0)
         writeFile.Write(Bytes, 0, Bytes.Length)
         writeFile.Close()
     End Sub
