@@ -11,10 +11,9 @@ Module Module1
     <STAThread()> _
     Public Sub Main()
         Try
-            Dim currentDirectoryPath As String = System.IO.Directory.GetCurrentDirectory
             ' The log goes to the current working directory, which need not be the executable's
             ' folder.
-            LogFileName = currentDirectoryPath & "\MWS.txt"
+            LogFileName = Directory.GetCurrentDirectory & "\MWS.txt"
             WriteLog("======================New log started for MWS===================")
             ' The listener binds only to loopback, so only processes on this machine can connect.
             Dim localEndpoint As IPEndPoint = New IPEndPoint(IPAddress.Loopback, 12709)
@@ -115,7 +114,6 @@ Module Module1
                 Try
                     ' ReDim without Preserve clears the buffer before the length bytes are read.
                     ReDim RecvData(10)
-                    upperBound = UBound(RecvData)
 
                     ' Only the first two bytes are requested, so the request body is left in the
                     ' socket for the third receive.
@@ -545,10 +543,9 @@ Module Module1
     Public Function GetLocalProxy() As WebProxy
 
         Try
-            Dim localProxy As New WebProxy()
             ' GetDefaultProxy returns the system proxy settings. Default credentials are attached
             ' so an authenticating proxy accepts the current Windows user.
-            localProxy = WebProxy.GetDefaultProxy()
+            Dim localProxy As WebProxy = WebProxy.GetDefaultProxy()
             localProxy.Credentials = CredentialCache.DefaultCredentials
 
             GetLocalProxy = localProxy
@@ -557,8 +554,7 @@ Module Module1
         End Try
     End Function
     Public Function CheckValidationResult(ByVal sender As Object, ByVal certificate As X509Certificate, ByVal chain As X509Chain, ByVal sslPolicyErrors As System.Net.Security.SslPolicyErrors) As Boolean
-        Dim returnValue As Boolean = (sslPolicyErrors = System.Net.Security.SslPolicyErrors.None)
-        CheckValidationResult = returnValue
+        CheckValidationResult = (sslPolicyErrors = System.Net.Security.SslPolicyErrors.None)
     End Function
 
     Public Sub WriteLog(ByVal input As String)
