@@ -315,8 +315,7 @@ Module Module1
                 ' web service get error and no response from DB. 
             End If
 
-            ' encrpy the response message
-            encry_rsp()
+            MakeResponse()
         Catch softerr As Exception
             Console.WriteLine("Call software check exception, description: " & softerr.ToString)
         End Try
@@ -390,7 +389,7 @@ Module Module1
                     Case "TEST"
                         carrierNameField = WebServiceGetSoftwareOutputProd.carrierName
                         modelNumberField = WebServiceGetSoftwareOutputProd.modelNumber
-                        ' The Boolean reads as "True" or "False", and encry_rsp compares with "true".
+                        ' The Boolean reads as "True" or "False", and MakeResponse compares with "true".
                         newSoftwareAvailableField = LCase(WebServiceGetSoftwareOutputProd.newSoftwareAvailable)
                         releaseNotesURLField = WebServiceGetSoftwareOutputProd.releaseNotesURL
                         softwareComponentsField = WebServiceGetSoftwareOutputProd.softwareComponents
@@ -620,7 +619,7 @@ Module Module1
     End Sub
 
     ' make the resposne message before send to MSU.
-    Public Sub encry_rsp()
+    Public Sub MakeResponse()
         ' The reply is "model;available;errmsg;result;code". A device with new software gives
         ' "model;true;;true;0". A failed service call gives ";;Error occured during web service
         ' call;false;4", where the available field is left empty.
