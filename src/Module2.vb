@@ -48,7 +48,7 @@ Module Module2
 
 
     ''' <summary>
-    ''' The test client copies WebserviceURL in its constructor, so WebserviceURL must be set before
+    ''' getsoftware copies WebserviceURL in its constructor, so WebserviceURL must be set before
     ''' New getsoftware.
     ''' </summary>
     Public WebServiceGetSoftware As WebReferenceGetSoftware.getsoftware
@@ -78,8 +78,8 @@ Module Module2
     Public carrierNameField As String = ""
     Public modelNumberField As String = ""
     ''' <summary>
-    ''' String here because the test WebOutput returns a String; the production WebOutput returns a
-    ''' Boolean.
+    ''' String here because the PROD client's WebOutput returns a String; the TEST client's returns
+    ''' a Boolean.
     ''' </summary>
     Public newSoftwareAvailableField As String
     Public releaseNotesURLField As String = ""

@@ -11,9 +11,9 @@ Imports System.Xml.Serialization
 Namespace WebReferenceGetSoftware
     
     ''' <summary>
-    ''' SOAP client for the test endpoint. Its types share names with WebReferenceGetSoftwareProd,
-    ''' and Module2 imports only this namespace, so an unqualified WebInput or WebOutput there means
-    ''' these.
+    ''' SOAP client that ServerType "PROD" uses. Its types share names with
+    ''' WebReferenceGetSoftwareProd, and Module2 imports only this namespace, so an unqualified
+    ''' WebInput or WebOutput there means these.
     ''' </summary>
     <System.CodeDom.Compiler.GeneratedCodeAttribute("wsdl", "2.0.50727.42"),  _
      System.Diagnostics.DebuggerStepThroughAttribute(),  _

@@ -11,8 +11,8 @@ Imports System.Xml.Serialization
 Namespace WebReferenceGetSoftwareProd
     
     ''' <summary>
-    ''' SOAP client with the same binding and namespaces as the test client. Only the endpoint and
-    ''' the WebOutput shape differ.
+    ''' SOAP client that ServerType "TEST" uses, with the same binding and namespaces as the PROD
+    ''' client. Only the endpoint and the WebOutput shape differ.
     ''' </summary>
     <System.CodeDom.Compiler.GeneratedCodeAttribute("wsdl", "2.0.50727.42"),  _
      System.Web.Services.WebServiceBindingAttribute(Name:="SAS_3.6.2_getLatestSoftware_V1.0Port", [Namespace]:="http://msu.corp.example/SoftwareCheck/SAS_3.6.2_getLatestSoftware_V1.0"),  _
@@ -39,7 +39,7 @@ Namespace WebReferenceGetSoftwareProd
         Public Event serviceCompleted As serviceCompletedEventHandler
         
         ''' <summary>
-        ''' Same wrapped literal message as the test client, so both accept the same WebInput shape.
+        ''' Same wrapped literal message as the PROD client, so both accept the same WebInput shape.
         ''' </summary>
         <System.Web.Services.Protocols.SoapDocumentMethodAttribute("", RequestNamespace:="http://msu.corp.example/SoftwareCheck/SAS_3.6.2_getLatestSoftware_V1.0", ResponseNamespace:="http://msu.corp.example/SoftwareCheck/SAS_3.6.2_getLatestSoftware_V1.0", Use:=System.Web.Services.Description.SoapBindingUse.Literal, ParameterStyle:=System.Web.Services.Protocols.SoapParameterStyle.Wrapped)>  _
         Public Function service(<System.Xml.Serialization.XmlElementAttribute("webInput")> ByVal webInput As WebInput) As <System.Xml.Serialization.XmlElementAttribute("result")> WebOutput
@@ -95,7 +95,7 @@ Namespace WebReferenceGetSoftwareProd
     End Class
     
     ''' <summary>
-    ''' Identical to the test WebInput in element names, namespace and nil handling, so one set of
+    ''' Identical to the PROD WebInput in element names, namespace and nil handling, so one set of
     ''' field values can fill either.
     ''' </summary>
     <System.CodeDom.Compiler.GeneratedCodeAttribute("wsdl", "2.0.50727.42"),  _
@@ -287,7 +287,7 @@ Namespace WebReferenceGetSoftwareProd
     End Class
     
     ''' <summary>
-    ''' Smaller than the test WebOutput: six fields, and newSoftwareAvailable is a Boolean rather
+    ''' Smaller than the PROD WebOutput: six fields, and newSoftwareAvailable is a Boolean rather
     ''' than a String.
     ''' </summary>
     <System.CodeDom.Compiler.GeneratedCodeAttribute("wsdl", "2.0.50727.42"),  _
